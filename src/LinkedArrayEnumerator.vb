@@ -33,7 +33,7 @@ Public Class LinkedArrayEnumerator : Implements IEnumerator
 
         ' Moves to the next block once the current one is used up. On the last block it stays put,
         ' so the check below reports the end.
-        If Me.mCurrentList Is Nothing OrElse Me.mIndex2 >= Me.mCurrentList.Count Then
+        If Me.mCurrentList Is Nothing OrElse Me.mIndex2 >= Me.mCurrentList.Count - 1 Then
 
             If Me.mIndex1 < Me.mList.mLists.Count - 1 Then
                 Me.mIndex1 += 1

@@ -38,7 +38,7 @@ Public Class LinkedArrayEnumerator(Of type)
 
         ' Move to the next block when none is open yet or the open one is used up. mIndex2
         ' restarts at -1 and is raised just below.
-        If mCurrentList Is Nothing OrElse mIndex2 >= mCurrentList.Count Then
+        If mCurrentList Is Nothing OrElse mIndex2 >= mCurrentList.Count - 1 Then
             If mIndex1 < mLinkedArray.mLists.Count - 1 Then
                 mIndex1 += 1
                 mCurrentList = mLinkedArray.mLists.Item(mIndex1)
@@ -67,6 +67,8 @@ Public Class LinkedArrayEnumerator(Of type)
         End If
         mCurrentElement = mDummyObject
         mIndex1 = -1
+        mIndex2 = -1
+        mCurrentList = Nothing
     End Sub
 
     Public ReadOnly Property Current() As Object Implements IEnumerator.Current
