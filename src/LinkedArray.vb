@@ -23,7 +23,10 @@ Public Class LinkedArray : Implements IList
 
     Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
 
-        Throw New Exception("Not implemented")
+        For Each list As ArrayList In Me.mLists
+            list.CopyTo(array, index)
+            index += list.Count
+        Next
 
     End Sub
 

@@ -131,7 +131,10 @@ Public Class LinkedArray(Of type)
     End Function
 
     Public Sub CopyTo(ByVal array() As type, ByVal arrayIndex As Integer) Implements System.Collections.Generic.ICollection(Of type).CopyTo
-        Throw New Exception("Not implemented")
+        For Each list As List(Of type) In mLists
+            list.CopyTo(array, arrayIndex)
+            arrayIndex += list.Count
+        Next
     End Sub
 
     Public ReadOnly Property Count() As Integer Implements System.Collections.Generic.ICollection(Of type).Count, System.Collections.ICollection.Count
@@ -333,6 +336,7 @@ Public Class LinkedArray(Of type)
 
     Public Function IList_Add(ByVal value As Object) As Integer Implements System.Collections.IList.Add
         Add(value)
+        Return mCount - 1
     End Function
 
     Public Function IList_Contains(ByVal value As Object) As Boolean Implements System.Collections.IList.Contains
