@@ -6,10 +6,8 @@ Public Class EnumeratorTests
         Dim typed As New Generic.LinkedArray(Of Integer)(4, 3)
         Dim fromPlain As New List(Of Object)
         Dim fromTyped As New List(Of Integer)
-        For i = 0 To 9
-            plain.Add(i)
-            typed.Add(i)
-        Next
+        Filled(plain, 10)
+        Filled(typed, 10)
 
         For Each item In plain
             fromPlain.Add(item)
