@@ -31,6 +31,9 @@ Public Class LinkedArrayEnumerator : Implements IEnumerator
             Throw New InvalidOperationException("InvalidOperation_EnumFailedVersion")
         End If
 
+        ' After the end it keeps returning False and leaves the parked indexes as they are.
+        If Me.mIndex1 = Integer.MaxValue Then Return False
+
         ' Moves to the next block once the current one is used up. On the last block it stays put,
         ' so the check below reports the end.
         If Me.mCurrentList Is Nothing OrElse Me.mIndex2 >= Me.mCurrentList.Count - 1 Then

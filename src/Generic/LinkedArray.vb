@@ -315,7 +315,11 @@ Public Class LinkedArray(Of type)
     End Function
 
     Public Sub ICollection_CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
-        CopyTo(array, index)
+        ' Each block copies itself, so any array that accepts the items will do, Object() included.
+        For Each list As System.Collections.ICollection In mLists
+            list.CopyTo(array, index)
+            index += list.Count
+        Next
     End Sub
 
 #Region "System.Collections.IList Interface"

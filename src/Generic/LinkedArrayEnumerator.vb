@@ -35,6 +35,8 @@ Public Class LinkedArrayEnumerator(Of type)
         If mVersion <> mLinkedArray.mVersion Then
             Throw New InvalidOperationException("InvalidOperation_EnumFailedVersion")
         End If
+        ' After the end it keeps returning False and leaves the parked indexes as they are.
+        If mIndex1 = Int32.MaxValue Then Return False
 
         ' Move to the next block when none is open yet or the open one is used up. mIndex2
         ' restarts at -1 and is raised just below.

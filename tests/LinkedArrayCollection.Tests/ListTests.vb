@@ -133,6 +133,7 @@ Public Class ListTests
         Assert.Equal(New Object() {Nothing, Nothing, 0, 1, 2, 3, 4, 5}, plainCopy)
         Assert.Equal({0, 0, 0, 1, 2, 3, 4, 5}, typedCopy)
         Assert.Equal({0, 1, 2, 3, 4, 5}, typed.ToArray())
+        Assert.Equal(New Object() {0, 1, 2, 3, 4, 5}, New ArrayList(typed).ToArray())
     End Sub
 
 End Class
