@@ -131,10 +131,7 @@ Public Class LinkedArray(Of type)
     End Function
 
     Public Sub CopyTo(ByVal array() As type, ByVal arrayIndex As Integer) Implements System.Collections.Generic.ICollection(Of type).CopyTo
-        For Each list As List(Of type) In mLists
-            list.CopyTo(array, arrayIndex)
-            arrayIndex += list.Count
-        Next
+        ICollection_CopyTo(array, arrayIndex)
     End Sub
 
     Public ReadOnly Property Count() As Integer Implements System.Collections.Generic.ICollection(Of type).Count, System.Collections.ICollection.Count
