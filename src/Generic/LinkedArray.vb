@@ -63,7 +63,7 @@ Public Class LinkedArray(Of type)
     ''' Returns False when index is outside 0 to mCount - 1.
     ''' </summary>
     Private Function InternalGetIndex(ByVal index As Integer, ByRef index1 As Integer, ByRef list As List(Of type), ByRef index2 As Integer) As Boolean
-        Dim c1 As Integer, nb2 As Integer
+        Dim c1 As Integer
         Dim c2 As Integer
 
         If index < 0 OrElse index >= mCount Then
@@ -72,7 +72,6 @@ Public Class LinkedArray(Of type)
 
         If index < mCount \ 2 Then
             c1 = 0
-            nb2 = 0
             For index1 = 0 To mLists.Count - 1
                 list = mLists.Item(index1)
                 c2 = c1 + list.Count
@@ -85,7 +84,6 @@ Public Class LinkedArray(Of type)
         Else
             ' c2 is the overall index just past the current block while walking backwards.
             c2 = mCount
-            nb2 = 0
             For index1 = mLists.Count - 1 To 0 Step -1
                 list = mLists.Item(index1)
                 c1 = c2 - list.Count
