@@ -69,7 +69,6 @@ Public Class LinkedArray : Implements IList
     Public Function Add(ByVal value As Object) As Integer Implements System.Collections.IList.Add
 
         Dim list As ArrayList = Nothing
-        Dim index As Integer
 
         If mLists.Count > 0 Then
             list = mLists(mLists.Count - 1)
@@ -85,9 +84,7 @@ Public Class LinkedArray : Implements IList
 
         list.Add(value)
 
-        index = mCount - 1
-
-        Return index
+        Return mCount - 1
 
     End Function
 

@@ -81,11 +81,9 @@ Public Class LinkedArrayEnumerator : Implements IEnumerator
     Public ReadOnly Property Current() As Object Implements System.Collections.IEnumerator.Current
         Get
 
-            Dim currentElement = Me.mCurrentElement
-
             ' Compared by reference, so a stored Nothing or any equal value is still returned.
-            If mDummyObject IsNot currentElement Then
-                Return currentElement
+            If mDummyObject IsNot Me.mCurrentElement Then
+                Return Me.mCurrentElement
             End If
             If Me.mIndex1 = -1 Then
                 Throw New InvalidOperationException("InvalidOperation_EnumNotStarted")

@@ -75,9 +75,8 @@ Public Class LinkedArrayEnumerator(Of type)
 
     Public ReadOnly Property Current() As Object Implements IEnumerator.Current
         Get
-            Dim temp1 As Object = mCurrentElement
-            If temp1 IsNot mDummyObject Then
-                Return temp1
+            If mCurrentElement IsNot mDummyObject Then
+                Return mCurrentElement
             End If
 
             ' mIndex1 is -1 only before the first MoveNext or after Reset.
