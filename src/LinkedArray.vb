@@ -109,7 +109,7 @@ Public Class LinkedArray : Implements IList
 
     Public Function IndexOf(ByVal value As Object) As Integer Implements System.Collections.IList.IndexOf
 
-        Return InternalSearch((value))
+        Return InternalSearch(value)
 
     End Function
 
@@ -252,7 +252,7 @@ Public Class LinkedArray : Implements IList
         ' Only reached when index is at or past the end. Index equal to Count appends, and
         ' anything larger throws.
         If index > pos1 Then
-            Throw New ArgumentOutOfRangeException("index", CObj(index), "Parameter out of range")
+            Throw New ArgumentOutOfRangeException("index", index, "Parameter out of range")
         End If
 
         Add(value)
@@ -288,7 +288,7 @@ Public Class LinkedArray : Implements IList
                 Return list.Item(index2)
             End If
 
-            Throw New ArgumentOutOfRangeException("index", CObj(index), "Parameter out of range")
+            Throw New ArgumentOutOfRangeException("index", index, "Parameter out of range")
 
         End Get
         Set(ByVal value As Object)
@@ -304,7 +304,7 @@ Public Class LinkedArray : Implements IList
 
             Else
 
-                Throw New ArgumentOutOfRangeException("index", CObj(index), "Parameter out of range")
+                Throw New ArgumentOutOfRangeException("index", index, "Parameter out of range")
 
             End If
 
